@@ -8,7 +8,7 @@ Public Class clsError
     Friend Shared Sub ShowError(ex As Exception)
         ' WPF windows must be created on the dispatcher thread. From any other thread, Invoke
         ' blocks the caller until the dialog closes.
-        If Threading.Thread.CurrentThread Is Application.Current.Dispatcher.Thread Then
+        If System.Threading.Thread.CurrentThread Is Application.Current.Dispatcher.Thread Then
             DisplayError(ex)
         Else
             Dim d As ErrorDelegate = New ErrorDelegate(AddressOf DisplayError)

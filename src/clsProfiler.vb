@@ -132,7 +132,7 @@ Public Class clsProfiler
     Private Shared Sub m_bgw_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles m_bgw.DoWork
         Try
             BringWindowToFront()
-            Threading.Thread.Sleep(500)
+            System.Threading.Thread.Sleep(500)
 
             ' Passes the ID through so the completed handler can send it. If an exception occurs
             ' first, Result stays Nothing.

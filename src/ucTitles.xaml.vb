@@ -179,7 +179,7 @@ Public Class ucTitles
                 tb.Foreground = Brushes.DarkBlue
                 AddHandler tb.MouseDown, AddressOf tbTitles_MouseDown
 
-                For Each Name In item.Persons
+                For Each Name As String In item.Persons
                     Dim lclByEntry = g_ByList(Name)
 
                     ' A title turns DarkRed as soon as any listed person's birth years contain no
@@ -246,7 +246,7 @@ Public Class ucTitles
                 lstPersons.Items.Add(tbTitle)
                 Dim te As clsTitleEntry = tb.Tag
 
-                For Each Name In te.Persons
+                For Each Name As String In te.Persons
                     Dim BiO = g_ByList(Name)
                     ' Turns the strike markers into parentheses for plain-text display.
                     Dim by As String = (String.Join(", ", BiO.BirthYears)).Replace("<s>", "(").Replace("</s>", ")").Replace("�", "-")
