@@ -10,6 +10,7 @@ Public Class clsSettings
     Private Shared m_RegKey As RegistryKey
 
     Public Shared LastUsedFile As String
+    Public Shared ByListUrl As String
 
     Public Shared IpAddress As String
     Public Shared PortNum As String
@@ -26,6 +27,7 @@ Public Class clsSettings
     Public Shared Allow9999 As Boolean
 
     Private Const cLastUsedFile = "LastUsedFile"
+    Private Const cByListUrl As String = "ByListUrl"
 
     Private Const cIpAddress As String = "IpAddress"
     Private Const cPortNum As String = "PortNum"
@@ -56,6 +58,7 @@ Public Class clsSettings
                 AutoFlag = .GetValue(cAutoFlag, eFlagging.None)
                 MainWindowTitle = .GetValue(cMainWindowTitle, "Invelos Software DVD Profiler")
                 Allow9999 = .GetValue(cAllow9999, "False")
+                ByListUrl = .GetValue(cByListUrl, "http://birthyears.example/ByList.txt")
 
                 ' With UseLocalIP set, the stored address is ignored and recomputed on each load.
                 If (UseLocalIP) Then
@@ -87,6 +90,7 @@ Public Class clsSettings
                 .SetValue(cAutoFlag, AutoFlag, RegistryValueKind.DWord)
                 .SetValue(cMainWindowTitle, MainWindowTitle, RegistryValueKind.String)
                 .SetValue(cAllow9999, Allow9999.ToString, RegistryValueKind.String)
+                .SetValue(cByListUrl, ByListUrl, RegistryValueKind.String)
             End With
         Catch e As Exception
             clsError.ShowError(e)
