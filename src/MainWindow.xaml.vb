@@ -1203,7 +1203,7 @@ Public Class MainWindow
                             AddHandler cmnuImdb.Click, AddressOf mnuImdb_click
 
                             cmnuTitle.Header = "Switch to Title view"
-                            cmnuTitle.Tag = $"{ .Title} ({ .ProductionYear}) [{MediaTypes}]"
+                            cmnuTitle.Tag = $"{ .Title} ({ .ProductionYear}) [{String.Join(", ", .MediaTypes)}]"
                             AddHandler cmnuTitle.Click, AddressOf mnuTitle_Click
 
                             AddHandler tbProfile.MouseDown, AddressOf tbProfile_MouseDown
