@@ -31,17 +31,20 @@ Namespace Global.ProfilerData
             ' The reader takes the encoding from the file's declaration.
             Dim DVDs As List(Of XElement) = XDocument.Load(m_FileName).Root.Elements("DVD").ToList
             Dim Titles As New List(Of TitleID)
+            Dim Percent As Integer = 0
 
             ReportProgress(0)
             For i As Integer = 0 To DVDs.Count - 1
                 Dim Profile As New clsProfile(DVDs(i))
                 ProfilerDictionary.Add(Profile.ID, Profile)
                 Titles.Add(New TitleID With {.ID = Profile.ID, .Title = Profile.Title})
-                ReportProgress((i + 1) * 100 \ DVDs.Count)
+                ' Reported only when the percentage changes, so a large file does not flood the window.
+                If (i + 1) * 100 \ DVDs.Count > Percent Then
+                    Percent = (i + 1) * 100 \ DVDs.Count
+                    ReportProgress(Percent)
+                End If
             Next
             TitleList = Titles.ToArray
-
-            MyBase.OnDoWork(e)
         End Sub
     End Class
 End Namespace
