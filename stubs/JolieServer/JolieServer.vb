@@ -70,9 +70,10 @@ Public Class JolieServer
         Dim PID As String = Nothing
         Args.TryGetValue("cmd", Command)
         Args.TryGetValue("pid", PID)
+        Dim Name As String = LCase(Command)
 
         Try
-            Select Case LCase(Command)
+            Select Case Name
                 Case "ping", "trigger"
                 Case "flag"
                     m_Flagged.Add(PID)
@@ -81,9 +82,9 @@ Public Class JolieServer
                     If DVD Is Nothing Then
                         Result.HTTPResult = "404"
                         Result.Description = "Profile not found"
-                    ElseIf LCase(Command) = "xml" Then
+                    ElseIf Name = "xml" Then
                         Result.RawData = DVD.ToString
-                    ElseIf LCase(Command) = "setdata" Then
+                    ElseIf Name = "setdata" Then
                         SetData(DVD, Args("item"), Args("file"))
                     End If
                 Case Else
@@ -103,8 +104,12 @@ Public Class JolieServer
     ''' collection, so the change is there when the file is opened again.
     ''' </summary>
     Private Sub SetData(DVD As XElement, Item As String, FileName As String)
-        Dim Section As String = If(LCase(Item) = "cast", "Actors", "Credits")
-        If LCase(Item) <> "cast" AndAlso LCase(Item) <> "crew" Then Throw New ArgumentException($"Unknown item: {Item}")
+        Dim Section As String
+        Select Case LCase(Item)
+            Case "cast" : Section = "Actors"
+            Case "crew" : Section = "Credits"
+            Case Else : Throw New ArgumentException($"Unknown item: {Item}")
+        End Select
 
         DVD.Element(Section).ReplaceWith(XDocument.Load(FileName).Root)
         m_Collection.Save(m_CollectionFile)
