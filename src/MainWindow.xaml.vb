@@ -1861,8 +1861,8 @@ Public Class MainWindow
     ''' Update finished in ucTab control
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub UpdateFinished()
-        InfoText.ShowInfo("Updated!", False)
+    Private Sub UpdateFinished(Updated As Boolean)
+        If Updated Then InfoText.ShowInfo("Updated!", False)
         grdInvalid.IsEnabled = True
     End Sub
 
@@ -1872,7 +1872,7 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' Hides the DataGridRow container directly rather than setting the Hidden column. The
+    ''' Sets the Hidden column, as Hide row does, so Unhide all rows shows the row again. The
     ''' parameter CastOrCrew is lowercase "cast" or "crew", while the table stores "Cast" or a
     ''' crew role.
     ''' </summary>
@@ -1882,16 +1882,11 @@ Public Class MainWindow
                 Dim Row As DataRow = m_DtInvalid.Rows(i)
                 If CStr(PID) = Row.Item("PID") AndAlso Row.Item("Name") = Name AndAlso Row.Item("BirthYear") = BirthYear Then
                     If Row.Item("CastOrCrew") = "Cast" AndAlso CastOrCrew = "cast" Then
-                        Dim Index As Integer = GetGridIndex(Name, BirthYear, PID, CastOrCrew)
-                        ' ContainerFromIndex returns Nothing for rows that have no generated
-                        ' container, for example virtualized rows out of view.
-                        Dim row2Hide As DataGridRow = CType(grdInvalid.ItemContainerGenerator.ContainerFromIndex(Index), DataGridRow)
-                        row2Hide.Visibility = Visibility.Hidden
+                        ' The row style collapses the row, whether or not it has a container.
+                        Row.Item("Hidden") = "Yes"
                         cmnuUnhide.Visibility = Visibility.Visible
                     ElseIf Row.Item("CastOrCrew") <> "Cast" AndAlso CastOrCrew = "crew" Then
-                        Dim Index As Integer = GetGridIndex(Name, BirthYear, PID, CastOrCrew)
-                        Dim row2Hide As DataGridRow = CType(grdInvalid.ItemContainerGenerator.ContainerFromIndex(Index), DataGridRow)
-                        row2Hide.Visibility = Visibility.Hidden
+                        Row.Item("Hidden") = "Yes"
                         cmnuUnhide.Visibility = Visibility.Visible
                     End If
                 End If

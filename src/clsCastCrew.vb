@@ -8,7 +8,10 @@ Imports System.Windows
 ''' </summary>
 Public Class clsCastCrew
     Public Shared Event UpdateStarting()
-    Public Shared Event UpdateFinished()
+    ''' <summary>
+    ''' Updated is False when the worker failed. The error has been shown by then.
+    ''' </summary>
+    Public Shared Event UpdateFinished(Updated As Boolean)
     ''' <summary>
     ''' Raised with the old birth year, so listeners can match the entry as it was listed.
     ''' </summary>
@@ -69,8 +72,6 @@ Public Class clsCastCrew
             BuildNameList(m_CastDoc.SelectNodes("Actors/Actor"))
 
             UpdateCastDoc(m_CastDoc, Name, OldBY, NewBY, PID)
-
-            If clsSettings.AutoHide Then RaiseEvent HideUpdated(Name, OldBY, PID, "cast")
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -96,8 +97,6 @@ Public Class clsCastCrew
             BuildNameList(m_CrewDoc.SelectNodes("Credits/Credit"))
 
             UpdateCrewDoc(m_CrewDoc, Name, OldBY, NewBY, PID)
-
-            If clsSettings.AutoHide Then RaiseEvent HideUpdated(Name, OldBY, PID, "crew")
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -142,6 +141,8 @@ Public Class clsCastCrew
 
                     ' Returns before the plugin is updated. The save runs on the worker.
                     UpdateProfile(doc, PID, "cast")
+                    ' Only an entry that is being updated is hidden.
+                    If clsSettings.AutoHide Then RaiseEvent HideUpdated(Name, OldBY, PID, "cast")
                 End If
             Else
                 MessageBox.Show(String.Format("{0} ({1}) not found in current cast", Name, OldBY), My.Application.Info.ProductName, MessageBoxButton.OK, MessageBoxImage.Warning)
@@ -183,6 +184,7 @@ Public Class clsCastCrew
                     Next
 
                     UpdateProfile(doc, PID, "crew")
+                    If clsSettings.AutoHide Then RaiseEvent HideUpdated(Name, OldBY, PID, "crew")
                 End If
 
             Else
@@ -254,6 +256,8 @@ Public Class clsCastCrew
                 m_FullXML = request.RawData
             End If
         Catch ex As Exception
+            ' The text of an earlier profile must not be edited and written into this one.
+            m_FullXML = String.Empty
             clsError.ShowError(ex)
         End Try
     End Sub
@@ -312,7 +316,8 @@ Public Class clsCastCrew
 
     Private Shared Sub m_Bgw_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles m_Bgw.RunWorkerCompleted
         ' Raised on the context that called RunWorkerAsync.
-        RaiseEvent UpdateFinished()
+        If e.Error IsNot Nothing Then clsError.ShowError(e.Error)
+        RaiseEvent UpdateFinished(e.Error Is Nothing)
     End Sub
 
     Private Shared Sub FlagPid(PID As String)
