@@ -1410,7 +1410,7 @@ Public Class MainWindow
     Handles m_BgwFlag.DoWork
         Dim ID As String = CStr(e.Argument)
         ' Runs on the worker thread. The grid stays disabled from FlagSelectedProfile until
-        ' completion succeeds.
+        ' completion.
         Dim Result As TCPResult = clsJolie.GetResult($"?cmd=""flag""&pid=""{ID}""")
 
         If Result.HTTPResult <> "200" Then clsError.ShowError(Result.Description)
@@ -1420,10 +1420,10 @@ Public Class MainWindow
     Handles m_BgwFlag.RunWorkerCompleted
         If e.Error Is Nothing Then
             InfoText.ShowInfo("Flagged!", False)
-            grdInvalid.IsEnabled = True
         Else
             clsError.ShowError(e.Error)
         End If
+        grdInvalid.IsEnabled = True
     End Sub
 
     Private Sub m_BgwLoadBy_DoWork(sender As Object, e As ComponentModel.DoWorkEventArgs) _
@@ -1607,6 +1607,9 @@ Public Class MainWindow
             ' FileOpen, and the worker's ContainsKey checks stop a rerun from adding the same
             ' key twice.
             m_DtInvalid.Clear()
+            ' The worker fills a new table with the same columns, which no view of the grid
+            ' watches. RunWorkerCompleted binds it.
+            m_DtInvalid = m_DtInvalid.Clone
             pbarLoad.Value = 0
             pbarLoad.Maximum = g_Dict.Count - 1
             m_BgwPersons.WorkerReportsProgress = True
