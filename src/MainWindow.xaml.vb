@@ -92,7 +92,10 @@ Public Class MainWindow
             tabTitles.IsEnabled = False
             tabBrowser.IsEnabled = False
 
-            ' Catch data loaded event if titles tab should be visible
+            ' Catch data loaded event if titles tab should be visible. Removed first, so each
+            ' open leaves one handler of each.
+            RemoveHandler Titles.TitlesLoaded, AddressOf Titles_Loaded
+            RemoveHandler Titles.SwitchToPerson, AddressOf SwitchToPerson
             AddHandler Titles.TitlesLoaded, AddressOf Titles_Loaded
             AddHandler Titles.SwitchToPerson, AddressOf SwitchToPerson
 
@@ -293,18 +296,21 @@ Public Class MainWindow
             ' ItemCollection is itself a view. Setting its Filter hides items without removing
             ' them, so indexes into the full list are restored afterwards.
             Dim RefColl As ItemCollection = CType(CollectionViewSource.GetDefaultView(lstPersons.Items), ItemCollection)
+            ' Either branch replaces the red filter, so the next F2 turns it on again.
+            m_RedSearch = False
             If txtSearchPerson.Text.Trim = String.Empty Then
                 ' Clear filter
                 RefColl.Filter = Nothing
-                ' Scroll back to start position when filter was applied
-                If m_ShowHideIndex >= 0 Then
+                ' Scroll back to start position when filter was applied. An empty list has
+                ' nothing to scroll to.
+                If m_ShowHideIndex >= 0 AndAlso m_ShowHideIndex < lstPersons.Items.Count Then
                     lstPersons.SelectedIndex = m_ShowHideIndex
                     ' First scroll all to the bottom to get as many persons as possible beneath the selected item we would like to moove into the upper box
                     lstPersons.ScrollIntoView(lstPersons.Items(lstPersons.Items.Count - 1))
                     ' Select item should be moved as far up in the view as possible
                     ' Last item can only move down to the buttom of the view so the selected item will be at the top when it cannot move any more
                     lstPersons.ScrollIntoView(lstPersons.SelectedItem)
-                Else
+                ElseIf lstPersons.Items.Count > 0 Then
                     lstPersons.ScrollIntoView(lstPersons.Items(0))
                 End If
             Else
@@ -1574,6 +1580,8 @@ Public Class MainWindow
 
             pbarLoad.Value = pbarLoad.Maximum
             txtShowProcessing.Text = $"{m_PersonList.Count} persons listed."
+            ' A run from Settings keeps the list of the earlier run.
+            lstPersons.Items.Clear()
             BuildList()
 
             Titles.Go()

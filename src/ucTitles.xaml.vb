@@ -93,15 +93,18 @@ Public Class ucTitles
 
         Try
             Dim myView As ItemCollection = CollectionViewSource.GetDefaultView(lstTitles.Items)
+            ' Either branch replaces the red filter, so the next F2 turns it on again.
+            m_RedSearch = False
 
             If txtSearchTitle.Text.Trim = String.Empty Then
                 myView.Filter = Nothing
-                If m_ShowHideIndex >= 0 Then
+                ' An empty list has nothing to scroll to.
+                If m_ShowHideIndex >= 0 AndAlso m_ShowHideIndex < lstTitles.Items.Count Then
                     lstTitles.SelectedIndex = m_ShowHideIndex
                     lstTitles.ScrollIntoView(lstTitles.Items(lstTitles.Items.Count - 1))
                     lstTitles.ScrollIntoView(lstTitles.SelectedItem)
 
-                Else
+                ElseIf lstTitles.Items.Count > 0 Then
                     lstTitles.ScrollIntoView(lstTitles.Items(0))
 
                 End If
@@ -292,7 +295,7 @@ Public Class ucTitles
 
         Try
             Dim Name = CStr(CType(sender, MenuItem).Tag)
-            Dim URL = $"https://www.imdb.com/find?s=nm&q={Name}&ref_=nv_sr_sm"
+            Dim URL = $"https://www.imdb.com/find?s=nm&q={Uri.EscapeDataString(Name)}&ref_=nv_sr_sm"
             RaiseEvent BrowseTo(URL)
 
         Catch ex As Exception
@@ -400,7 +403,7 @@ Public Class ucTitles
         Try
             If lstTitles.SelectedIndex >= 0 Then
                 Dim te As clsTitleEntry = CType(lstTitles.SelectedItem, TextBlock).Tag
-                Dim URL = $"https://www.imdb.com/find?s=tt&q={te.Title}&ref_=nv_sr_sm"
+                Dim URL = $"https://www.imdb.com/find?s=tt&q={Uri.EscapeDataString(te.Title)}&ref_=nv_sr_sm"
                 RaiseEvent BrowseTo(URL)
 
             End If
