@@ -60,16 +60,16 @@ Public Class clsSettings
                 Allow9999 = .GetValue(cAllow9999, "False")
                 ByListUrl = .GetValue(cByListUrl, "http://birthyears.example/ByList.txt")
 
+                ' The default port is read as a number but saved back as a string. It is read
+                ' first, as GetIpAddress throws on a machine with no network route.
+                PortNum = .GetValue(cPortNum, 41415)
                 ' With UseLocalIP set, the stored address is ignored and recomputed on each load.
                 If (UseLocalIP) Then
                     IpAddress = GetIpAddress()
                 Else
-                    ' GetIpAddress is passed as an argument here, so it runs even when an address
-                    ' is stored.
-                    IpAddress = .GetValue(cIpAddress, GetIpAddress)
+                    ' If() calls GetIpAddress only when no address is stored.
+                    IpAddress = If(.GetValue(cIpAddress), GetIpAddress())
                 End If
-                ' The default port is read as a number but saved back as a string.
-                PortNum = .GetValue(cPortNum, 41415)
             End With
         Catch e As Exception
             clsError.ShowError(e)

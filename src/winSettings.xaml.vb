@@ -201,7 +201,8 @@ Public Class winSettings
         Try
             ' checkmarks / text
             Me.chkUseJolie.IsChecked = clsSettings.UseHttpJolie
-            Call SetGbAuto(clsSettings.UseHttpJolie)
+            ' The box, not the setting: the Checked handler unchecks it when the ping fails.
+            Call SetGbAuto(Me.chkUseJolie.IsChecked)
 
             Me.chkUseLocalIP.IsChecked = clsSettings.UseLocalIP
             Me.txtIpAddress.Text = clsSettings.IpAddress
