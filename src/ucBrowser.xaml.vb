@@ -33,7 +33,8 @@ Public Class ucBrowser
     Public Sub BrowseTo(ByVal URL As String)
         Try
             Dim newURL As String = URL.Replace(".imdb.it", ".imdb.com").Replace("us.imdb.com", "www.imdb.com").Replace("akas.imdb.com", "www.imdb.com").Replace("imdb.de", "imdb.com").Replace("french.imdb.com", "www.imdb.com")
-            webView.Source = New Uri(newURL)
+            ' UriBuilder takes http:// for an address with no scheme, which IsValidURL accepts.
+            webView.Source = New UriBuilder(newURL).Uri
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -151,7 +152,9 @@ Public Class ucBrowser
             ' After going Back to a title page, CanGoForward is true, so the page is not sent
             ' forward to its credits again.
             If strCoreSource.StartsWith("https://www.imdb.com/title/tt") AndAlso Not strCoreSource.Contains("fullcredits") AndAlso Not webView.CanGoForward Then
-                strFullcredits = strCoreSource.Replace("/?ref", "/fullcredits/?ref")
+                ' The credits page follows the title's path, with or without a query part.
+                Dim TitleUri As New Uri(strCoreSource)
+                strFullcredits = $"{TitleUri.GetLeftPart(UriPartial.Path).TrimEnd("/"c)}/fullcredits/{TitleUri.Query}"
                 BrowseTo(strFullcredits)
             ElseIf strCoreSource = strFullcredits Then
                 'Fullcredits page is loaded so we can empty check variable and copy PID to clipboard
