@@ -66,7 +66,8 @@ Public Class clsProfiler
                         AutoIt.AutoItX.Sleep(10)
                         AutoIt.AutoItX.WinWait(CommandWindowTitle, "", 100)
                         AutoIt.AutoItX.Sleep(10)
-                        AutoIt.AutoItX.Send(CommandFile, 0)
+                        ' Mode 1 types the path as it is, with no key names or modifiers.
+                        AutoIt.AutoItX.Send(CommandFile, 1)
                         AutoIt.AutoItX.Send(vbCrLf, 0)
 
                         If (AutoIt.AutoItX.WinWait("[Class:TfrmGeneralProgress]", "", 5) <> 0) Then
@@ -131,11 +132,11 @@ Public Class clsProfiler
 
     Private Shared Sub m_bgw_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles m_bgw.DoWork
         Try
-            BringWindowToFront()
+            If Not BringWindowToFront() Then Exit Sub
             System.Threading.Thread.Sleep(500)
 
-            ' Passes the ID through so the completed handler can send it. If an exception occurs
-            ' first, Result stays Nothing.
+            ' Passes the ID through so the completed handler can send it. If the window was not
+            ' brought to the front or an exception occurs first, Result stays Nothing.
             e.Result = e.Argument
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -147,6 +148,8 @@ Public Class clsProfiler
             Dim ID As String = e.Result
             ' Clearing m_bgw detaches the handlers from the finished worker.
             m_bgw = Nothing
+            ' No keys go to whatever other window is active.
+            If ID Is Nothing Then Exit Sub
 
             AutoIt.AutoItX.Send("!{F10}", 0)
             AutoIt.AutoItX.Sleep(300)
