@@ -65,6 +65,8 @@ Public Class clsUpdate
                     RetVal = True
                 End If
             End While
+            ' Closing the reader closes the download stream too.
+            sr.Close()
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try

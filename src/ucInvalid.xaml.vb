@@ -70,7 +70,9 @@ Public Class ucInvalid
 
                 ' If this key is missing, OpenSubKey returns Nothing, GetValue throws, and no
                 ' dialog opens.
-                strFlagSets = CStr(Registry.CurrentUser.OpenSubKey("Software\Invelos Software\DVD Profiler").GetValue("PathFlagSets"))
+                Using FlagKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Invelos Software\DVD Profiler")
+                    strFlagSets = CStr(FlagKey.GetValue("PathFlagSets"))
+                End Using
 
                 dlgSaveFile = New Microsoft.Win32.SaveFileDialog
                 dlgSaveFile.DefaultExt = ".lst"

@@ -46,13 +46,14 @@ Class winError
         Try
             Dim EmailAddress As String = "developer@mail.example"
             Dim Subject As String = String.Format("Error in {0}", txtProgram.Text)
-            ' Line breaks are written as %0D%0A because a mailto body takes percent-encoded text.
+            ' A mailto body takes percent-encoded text. The error text breaks its lines with bare
+            ' line feeds, which are written as %0D%0A.
             Dim Body As String = String.Format(
                 "{0} ver. {1}%0D%0A" &
                 "Time: {2}%0D%0A" &
                 "OS: {3}%0D%0A%0D%0A" &
                 "{4}",
-                txtProgram.Text, txtVersion.Text, txtTime.Text, txtOS.Text, txtError.Text.Replace(vbCrLf, "%0D%0A"))
+                txtProgram.Text, txtVersion.Text, txtTime.Text, txtOS.Text, Uri.EscapeDataString(txtError.Text.Replace(vbLf, vbCrLf)))
 
             Dim tmp As String = String.Format("mailto:{0}?subject={1}&body={2}", EmailAddress, Subject, Body)
 
