@@ -103,7 +103,7 @@ Public Class MainWindow
             ' Progress from this loader is a 0-100 percentage, so Maximum is set to 100. Run
             ' later changes Maximum to the profile count.
             AddHandler m_objData.ProgressChanged, AddressOf objData_ProgressChanged
-            AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkedCompleted
+            AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkerCompleted
 
             txtShowProcessing.Text = "Loading the xml file"
 
@@ -197,7 +197,7 @@ Public Class MainWindow
     ''' </summary>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub objData_RunWorkedCompleted(sender As System.Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
+    Private Sub objData_RunWorkerCompleted(sender As System.Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
         If e.Error IsNot Nothing Then
             clsError.ShowError(e.Error)
             Exit Sub
@@ -233,7 +233,7 @@ Public Class MainWindow
     ''' <remarks></remarks>
     Private Sub SwitchToPerson(Name As String)
         Try
-            tabMain.SelectedIndex = 0
+            tabMain.SelectedIndex = eTabIndex.eTabPerson
             For i = 0 To lstPersons.Items.Count - 1
                 With CType(lstPersons.Items.Item(i), TextBlock)
                     If .Text = Name Then
@@ -662,8 +662,8 @@ Public Class MainWindow
     Private Sub cmnuShowDoc_Click(sender As Object, e As RoutedEventArgs) _
     Handles cmnuShowDoc.Click
         Try
-            Dim EnumName As Integer = GetColumnNumber("Name")
-            Dim Name As String = (CType(CType(grdInvalid.SelectedItem, DataRowView).Row.ItemArray(EnumName), String)).ToLower
+            Dim NameColumn As Integer = GetColumnNumber("Name")
+            Dim Name As String = (CType(CType(grdInvalid.SelectedItem, DataRowView).Row.ItemArray(NameColumn), String)).ToLower
 
             If g_ByList.ContainsKey(Name) Then
                 ' Lookup ByList object and collect  all documents/url:s
@@ -904,9 +904,9 @@ Public Class MainWindow
     Private Function GetSelectedRowID() As String
         Dim Result As String = String.Empty
         Try
-            Dim EnumPID As Integer = GetColumnNumber("PID")
+            Dim PIDColumn As Integer = GetColumnNumber("PID")
             With CType(grdInvalid.SelectedItem, DataRowView)
-                Result = CStr(.Row.ItemArray(EnumPID))
+                Result = CStr(.Row.ItemArray(PIDColumn))
             End With
 
         Catch ex As Exception
@@ -935,8 +935,8 @@ Public Class MainWindow
             cmnuExclude.IsEnabled = True
             cmnuHideRow.IsEnabled = True
             cmnuFlag.IsEnabled = clsSettings.UseHttpJolie
-            Dim EnumName As Integer = GetColumnNumber("Name")
-            Dim Name As String = (CType(CType(grdInvalid.SelectedItem, DataRowView).Row.ItemArray(EnumName), String)).ToLower
+            Dim NameColumn As Integer = GetColumnNumber("Name")
+            Dim Name As String = (CType(CType(grdInvalid.SelectedItem, DataRowView).Row.ItemArray(NameColumn), String)).ToLower
             If g_ByList.ContainsKey(Name) Then
                 ' The header is reset every time, since it is replaced for persons missing
                 ' from the by-list.
@@ -1012,10 +1012,10 @@ Public Class MainWindow
                 With CType(grdInvalid.SelectedItem, DataRowView).Row
                     Dim Name As String = CStr(.Item("Name"))
                     Dim CreditType As String = CStr(.Item("CastOrCrew"))
-                    Me.Title = $"{My.Application.Info.ProductName}{String.Format("{0} {1} - {2}", vbTab, Name, CreditType)}"
+                    Me.Title = $"{My.Application.Info.ProductName}{vbTab} {Name} - {CreditType}"
                 End With
             Else
-                Me.Title = $"{My.Application.Info.ProductName}"
+                Me.Title = My.Application.Info.ProductName
             End If
 
         Catch ex As Exception
@@ -1370,8 +1370,8 @@ Public Class MainWindow
             ' Get value in CompareDiff as refresh is needed in Run method
             Dim CompareDiff As Integer = clsSettings.MaxAgeDiff
 
-            Dim InvalidWindow As New winSettings
-            InvalidWindow.ShowDialog()
+            Dim SettingsWindow As New winSettings
+            SettingsWindow.ShowDialog()
 
             ' Refreshes the status from the saved setting without pinging again.
             ShowHTTPJolieStatus(clsSettings.UseHttpJolie)
@@ -1505,7 +1505,7 @@ Public Class MainWindow
                     ' this check and the age checks below are independent.
                     If Not g_ByList.ContainsKey(sKey) Then
                         ' add person to invalid name list
-                        AddToDataTable(Person.FullName, CType(Person.BirthYear, Integer), Profile.ProductionYear, Profile.Title, cNotListed, Profile.ID, True, String.Empty)
+                        AddToDataTable(Person.FullName, Person.BirthYear, Profile.ProductionYear, Profile.Title, cNotListed, Profile.ID, True, String.Empty)
                     End If
                     ' A production year of 0 or less skips both age checks. Only the "not
                     ' listed" row can still be produced for such a profile.
@@ -1514,10 +1514,10 @@ Public Class MainWindow
                         ' example, production 1990 and birth 1995 gives "Prod year 1990 is
                         ' before birth year 1995".
                         If Person.BirthYear > ProdYear Then
-                            AddToDataTable(Person.FullName, CType(Person.BirthYear, Integer), Profile.ProductionYear, Profile.Title, $"Prod year {ProdYear} is before birth year {Person.BirthYear}", Profile.ID, True, String.Empty)
+                            AddToDataTable(Person.FullName, Person.BirthYear, Profile.ProductionYear, Profile.Title, $"Prod year {ProdYear} is before birth year {Person.BirthYear}", Profile.ID, True, String.Empty)
                         ElseIf (ProdYear - Person.BirthYear) > clsSettings.MaxAgeDiff AndAlso Not Person.Role.ToLower.Contains("archive") Then
                             ' Filter out persons that should be added to list: year diff > max age differanc AND should not include persons with role = Archive
-                            AddToDataTable(Person.FullName, CType(Person.BirthYear, Integer), Profile.ProductionYear, Profile.Title, $"Birth year {Person.BirthYear} is {ProdYear - Person.BirthYear} before production year", Profile.ID, True, String.Empty)
+                            AddToDataTable(Person.FullName, Person.BirthYear, Profile.ProductionYear, Profile.Title, $"Birth year {Person.BirthYear} is {ProdYear - Person.BirthYear} before production year", Profile.ID, True, String.Empty)
                         End If
                     End If
                 End If
@@ -1548,13 +1548,13 @@ Public Class MainWindow
                     Dim sKey As String = BuildKey(Person)
                     If Not g_ByList.ContainsKey(sKey) Then
                         ' Add person to invalid name list
-                        AddToDataTable(Person.FullName, CType(Person.BirthYear, Integer), Profile.ProductionYear, Profile.Title, cNotListed, Profile.ID, False, Person.CreditSubtype)
+                        AddToDataTable(Person.FullName, Person.BirthYear, Profile.ProductionYear, Profile.Title, cNotListed, Profile.ID, False, Person.CreditSubtype)
                     End If
                     If ProdYear > 0 Then
                         If Person.BirthYear > ProdYear Then
-                            AddToDataTable(Person.FullName, CType(Person.BirthYear, Integer), Profile.ProductionYear, Profile.Title, $"Prod year {ProdYear} is before birth year {Person.BirthYear}", Profile.ID, False, Person.CreditSubtype)
+                            AddToDataTable(Person.FullName, Person.BirthYear, Profile.ProductionYear, Profile.Title, $"Prod year {ProdYear} is before birth year {Person.BirthYear}", Profile.ID, False, Person.CreditSubtype)
                         ElseIf ProdYear - Person.BirthYear > clsSettings.MaxAgeDiff Then
-                            AddToDataTable(Person.FullName, CType(Person.BirthYear, Integer), Profile.ProductionYear, Profile.Title, $"Birth year {Person.BirthYear} is {ProdYear - Person.BirthYear} before production year", Profile.ID, False, Person.CreditSubtype)
+                            AddToDataTable(Person.FullName, Person.BirthYear, Profile.ProductionYear, Profile.Title, $"Birth year {Person.BirthYear} is {ProdYear - Person.BirthYear} before production year", Profile.ID, False, Person.CreditSubtype)
                         End If
                     End If
                 End If
@@ -1597,7 +1597,7 @@ Public Class MainWindow
             SetFilter()
 
             ' Change tab to show new list
-            tabMain.SelectedIndex = 2
+            tabMain.SelectedIndex = eTabIndex.etabSuspicious
             tabMain_SelectionChanged(tabMain, Nothing)
 
         Catch ex As Exception
@@ -1891,7 +1891,7 @@ Public Class MainWindow
         Try
             For i = m_DtInvalid.Rows.Count - 1 To 0 Step -1
                 Dim Row As DataRow = m_DtInvalid.Rows(i)
-                If CStr(PID) = Row.Item("PID") AndAlso Row.Item("Name") = Name AndAlso Row.Item("BirthYear") = BirthYear Then
+                If PID = Row.Item("PID") AndAlso Row.Item("Name") = Name AndAlso Row.Item("BirthYear") = BirthYear Then
                     If Row.Item("CastOrCrew") = "Cast" AndAlso CastOrCrew = "cast" Then
                         ' The row style collapses the row, whether or not it has a container.
                         Row.Item("Hidden") = "Yes"
