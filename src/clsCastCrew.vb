@@ -109,21 +109,21 @@ Public Class clsCastCrew
             Dim Fullname As String = String.Format("{0}|{1}", Name, OldBY)
             Dim Actor As structName
             Dim NameSelection As String
-            Dim FirstHasApos As Boolean
-            Dim FirstHasQuote As Boolean
+            Dim NameHasApos As Boolean
+            Dim NameHasQuote As Boolean
             Dim Nodes As XmlNodeList
 
             If m_NameList.ContainsKey(Fullname) Then
                 Actor = m_NameList.Item(Fullname)
                 ' XPath 1.0 string literals have no escape. The delimiter must be a quote
                 ' character that appears in none of the three name parts.
-                FirstHasApos = String.Format("{0}{1}{2}", Actor.FirstName, Actor.MiddleName, Actor.LastName).Contains(cApostrophe)
-                FirstHasQuote = String.Format("{0}{1}{2}", Actor.FirstName, Actor.MiddleName, Actor.LastName).Contains(cQuote)
+                NameHasApos = String.Format("{0}{1}{2}", Actor.FirstName, Actor.MiddleName, Actor.LastName).Contains(cApostrophe)
+                NameHasQuote = String.Format("{0}{1}{2}", Actor.FirstName, Actor.MiddleName, Actor.LastName).Contains(cQuote)
 
-                If FirstHasApos And FirstHasQuote Then
+                If NameHasApos And NameHasQuote Then
                     MessageBox.Show("Cannot handle names that contain both single and double quotes")
                 Else
-                    If FirstHasApos Then
+                    If NameHasApos Then
                         ' The name contains an apostrophe, so the values are wrapped in double
                         ' quotes.
                         NameSelection = String.Format("/Actors/Actor[@FirstName=""{0}"" and ", Actor.FirstName) & String.Format("@MiddleName=""{0}"" and @LastName =""{1}"" and @BirthYear=""{2}""]", Actor.MiddleName, Actor.LastName, Actor.BirthYear)
@@ -157,21 +157,21 @@ Public Class clsCastCrew
             Dim Fullname As String = String.Format("{0}|{1}", Name, OldBY)
             Dim Crew As structName
             Dim NameSelection As String
-            Dim FirstHasApos As Boolean
-            Dim FirstHasQuote As Boolean
+            Dim NameHasApos As Boolean
+            Dim NameHasQuote As Boolean
             Dim Nodes As XmlNodeList
 
             If m_NameList.ContainsKey(Fullname) Then
                 Crew = m_NameList.Item(Fullname)
                 ' XPath 1.0 string literals have no escape. The delimiter must be a quote
                 ' character that appears in none of the three name parts.
-                FirstHasApos = String.Format("{0}{1}{2}", Crew.FirstName, Crew.MiddleName, Crew.LastName).Contains(cApostrophe)
-                FirstHasQuote = String.Format("{0}{1}{2}", Crew.FirstName, Crew.MiddleName, Crew.LastName).Contains(cQuote)
+                NameHasApos = String.Format("{0}{1}{2}", Crew.FirstName, Crew.MiddleName, Crew.LastName).Contains(cApostrophe)
+                NameHasQuote = String.Format("{0}{1}{2}", Crew.FirstName, Crew.MiddleName, Crew.LastName).Contains(cQuote)
 
-                If FirstHasApos And FirstHasQuote Then
+                If NameHasApos And NameHasQuote Then
                     MessageBox.Show("Cannot handle names that contain both single and double quotes")
                 Else
-                    If FirstHasApos Then
+                    If NameHasApos Then
                         NameSelection = String.Format("/Credits/Credit[@FirstName=""{0}"" and ", Crew.FirstName) & String.Format("@MiddleName=""{0}"" and @LastName =""{1}"" and @BirthYear=""{2}""]", Crew.MiddleName, Crew.LastName, Crew.BirthYear)
                     Else
                         NameSelection = String.Format("/Credits/Credit[@FirstName='{0}' and ", Crew.FirstName) & String.Format("@MiddleName='{0}' and @LastName ='{1}' and @BirthYear='{2}']", Crew.MiddleName, Crew.LastName, Crew.BirthYear)
@@ -220,22 +220,22 @@ Public Class clsCastCrew
     ''' the entries built so far.
     ''' </summary>
     Private Shared Sub BuildNameList(NodeList As XmlNodeList)
-        Dim Actor As structName
+        Dim Person As structName
 
         Try
             m_NameList = New Generic.SortedList(Of String, structName)
 
             For Each Node As XmlNode In NodeList
-                Actor = New structName
-                Actor.FirstName = Node.Attributes.Item("FirstName").InnerText
-                Actor.MiddleName = Node.Attributes.Item("MiddleName").InnerText
-                Actor.LastName = Node.Attributes.Item("LastName").InnerText
-                Actor.BirthYear = Node.Attributes.Item("BirthYear").InnerText
+                Person = New structName
+                Person.FirstName = Node.Attributes.Item("FirstName").InnerText
+                Person.MiddleName = Node.Attributes.Item("MiddleName").InnerText
+                Person.LastName = Node.Attributes.Item("LastName").InnerText
+                Person.BirthYear = Node.Attributes.Item("BirthYear").InnerText
                 ' An empty middle name leaves two spaces. Replace turns "John  Smith" into "John
                 ' Smith".
-                Actor.FullName = String.Format("{0} {1} {2}|{3}", Actor.FirstName, Actor.MiddleName, Actor.LastName, Actor.BirthYear).Replace("  ", " ")
+                Person.FullName = String.Format("{0} {1} {2}|{3}", Person.FirstName, Person.MiddleName, Person.LastName, Person.BirthYear).Replace("  ", " ")
                 ' Duplicates of name and year keep the first entry.
-                If Not m_NameList.ContainsKey(Actor.FullName) Then m_NameList.Add(Actor.FullName, Actor)
+                If Not m_NameList.ContainsKey(Person.FullName) Then m_NameList.Add(Person.FullName, Person)
             Next
         Catch ex As Exception
             clsError.ShowError(ex)

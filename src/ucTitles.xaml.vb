@@ -250,16 +250,16 @@ Public Class ucTitles
                 Dim te As clsTitleEntry = tb.Tag
 
                 For Each Name As String In te.Persons
-                    Dim BiO = g_ByList(Name)
+                    Dim ByEntry = g_ByList(Name)
                     ' Turns the strike markers into parentheses for plain-text display.
-                    Dim by As String = (String.Join(", ", BiO.BirthYears)).Replace("<s>", "(").Replace("</s>", ")").Replace("�", "-")
-                    Dim Text As String = $"{BiO.Name} {by}"
+                    Dim by As String = (String.Join(", ", ByEntry.BirthYears)).Replace("<s>", "(").Replace("</s>", ")").Replace("�", "-")
+                    Dim Text As String = $"{ByEntry.Name} {by}"
                     Dim Credits As String = g_ListCredits(TitleID, Name)
 
                     ' Adds one line per URL; a person with no URL gets no line.
-                    For Each URL In BiO.URL
+                    For Each URL In ByEntry.URL
                         Dim tbUrl = MakeUrl(Text, URL, Credits)
-                        AddContextMenu(tbUrl, BiO.Name)
+                        AddContextMenu(tbUrl, ByEntry.Name)
 
                         lstPersons.Items.Add(tbUrl)
                     Next

@@ -7,27 +7,27 @@ Imports System.Windows.Controls
 Class winNewBY
     Public NewBY As String
     Private m_Header As String
-    Private m_ByList As clsByEntry
+    Private m_ByEntry As clsByEntry
 
-    Public Sub New(Header As String, BirthYears As clsByEntry)
+    Public Sub New(Header As String, ByEntry As clsByEntry)
         InitializeComponent()
-        m_ByList = BirthYears
+        m_ByEntry = ByEntry
         m_Header = Header
     End Sub
 
     Private Sub winNewBY_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
         Try
             txtHeader.Text = m_Header
-            If m_ByList.BirthYears.Count > 0 Then
+            If m_ByEntry.BirthYears.Count > 0 Then
                 Dim cbi_ByNotKnown = New ComboBoxItem With {
                     .Content = "9999"
                 }
 
-                For Each BY As String In m_ByList.BirthYears
+                For Each BY As String In m_ByEntry.BirthYears
                     Dim cbi As New ComboBoxItem
                     ' Only the text before the first dash is offered, so "1950-1952" appears as
                     ' 1950.
-                    cbi.Content = BY.Split(CChar("-"))(0)
+                    cbi.Content = BY.Split("-"c)(0)
                     ' Years containing a question mark stay visible but cannot be chosen.
                     If BY.Contains("?") Then cbi.IsEnabled = False
                     cboBirthYear.Items.Add(cbi)
