@@ -56,9 +56,9 @@ Public Class clsProfiler
             If (File.Exists(CommandFile)) Then
                 If (BringWindowToFront()) Then
                     ' A timeout of 0 makes AutoIt wait with no limit.
-                    Dim [Handles] = AutoIt.AutoItX.WinWaitActive("[Class:TfrmMain]", "", 0)
+                    Dim Active = AutoIt.AutoItX.WinWaitActive("[Class:TfrmMain]", "", 0)
 
-                    If ([Handles] <> 0) Then
+                    If (Active <> 0) Then
                         AutoIt.AutoItX.Sleep(10)
                         ' In AutoIt Send syntax "!" is Alt, so this presses Alt+F, Down six times,
                         ' then Enter.
@@ -105,9 +105,9 @@ Public Class clsProfiler
     Public Shared Sub RunCustom(KeyStrokes As String)
         Try
             If (BringWindowToFront()) Then
-                Dim Handle = AutoIt.AutoItX.WinWaitActive("[Class:TfrmMain]", "", 0)
+                Dim Active = AutoIt.AutoItX.WinWaitActive("[Class:TfrmMain]", "", 0)
 
-                If (Handle <> 0) Then
+                If (Active <> 0) Then
                     AutoIt.AutoItX.Send(KeyStrokes, 0)
                 End If
             End If

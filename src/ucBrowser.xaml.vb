@@ -16,7 +16,7 @@ Public Class ucBrowser
         Public CanGoForward As Boolean
     End Structure
 
-    Private ClipBo As SharpClipboard
+    Private m_ClipboardMonitor As SharpClipboard
 
     Private WithEvents m_Core As CoreWebView2
 
@@ -40,7 +40,7 @@ Public Class ucBrowser
         End Try
     End Sub
 
-    Private Sub ClipBo_ClipboardChanged(ByVal sender As Object, ByVal e As SharpClipboard.ClipboardChangedEventArgs)
+    Private Sub ClipboardMonitor_ClipboardChanged(ByVal sender As Object, ByVal e As SharpClipboard.ClipboardChangedEventArgs)
         Try
             If (e.ContentType = SharpClipboard.ContentTypes.Text) Then
                 If IsValidURL(CStr(e.Content)) Then
@@ -95,14 +95,14 @@ Public Class ucBrowser
         Try
             Clipboard.Clear()
 
-            ' Stop sets ClipBo to Nothing, so each restart creates a new instance and attaches the
-            ' handler exactly once to it.
-            If ClipBo Is Nothing Then
-                ClipBo = New SharpClipboard
-                AddHandler ClipBo.ClipboardChanged, AddressOf ClipBo_ClipboardChanged
+            ' Stop sets m_ClipboardMonitor to Nothing, so each restart creates a new instance and
+            ' attaches the handler exactly once to it.
+            If m_ClipboardMonitor Is Nothing Then
+                m_ClipboardMonitor = New SharpClipboard
+                AddHandler m_ClipboardMonitor.ClipboardChanged, AddressOf ClipboardMonitor_ClipboardChanged
             End If
 
-            ClipBo.StartMonitoring()
+            m_ClipboardMonitor.StartMonitoring()
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -110,9 +110,9 @@ Public Class ucBrowser
 
     Public Sub StopMonitoringClipboard()
         Try
-            If Not ClipBo Is Nothing Then
-                ClipBo.StopMonitoring()
-                ClipBo = Nothing
+            If Not m_ClipboardMonitor Is Nothing Then
+                m_ClipboardMonitor.StopMonitoring()
+                m_ClipboardMonitor = Nothing
             End If
         Catch ex As Exception
             clsError.ShowError(ex)
