@@ -27,8 +27,8 @@ Public Class clsUpdate
     End Function
 
     Public Shared Function CheckUpdate(assembly As System.Reflection.Assembly) As String
-        Dim AssemblyVersion = assembly.FullName.Split(CChar(","))(1).Split(CChar("="))(1).Split(CChar("."))
-        Dim ProgName = assembly.FullName.Split(CChar(","))(0)
+        Dim AssemblyVersion = assembly.FullName.Split(","c)(1).Split("="c)(1).Split("."c)
+        Dim ProgName = assembly.FullName.Split(","c)(0)
         Dim CurrentVersion = String.Join(".", AssemblyVersion(0), AssemblyVersion(1), AssemblyVersion(2))
         Return CheckUpdate(ProgName, CurrentVersion)
     End Function
@@ -36,7 +36,6 @@ Public Class clsUpdate
     Public Shared Function CheckUpdate() As String
         Dim BaseVersion = My.Application.Info.Version
         Dim CurrentVersion = String.Format("{0}.{1}.{2}", BaseVersion.Major, BaseVersion.Minor, BaseVersion.Build)
-        BaseVersion = Nothing
         Dim ProgName = My.Application.Info.ProductName
         Return CheckUpdate(ProgName, CurrentVersion)
     End Function
