@@ -4,6 +4,11 @@ Namespace Global.ProfilerData
     ''' caption of an episode divider as FullName.
     ''' </summary>
     Public MustInherit Class clsPerson
+        Public Enum eDividerType
+            credit
+            creditSubtitle
+        End Enum
+
         Public FirstName As String
         Public MiddleName As String
         Public LastName As String
@@ -16,6 +21,7 @@ Namespace Global.ProfilerData
         ''' 0 when the export has no year.
         ''' </summary>
         Public BirthYear As Integer
+        Public DividerType As eDividerType
 
         Protected Sub New(Entry As XElement)
             FirstName = GetText(Entry, "FirstName")
@@ -23,16 +29,13 @@ Namespace Global.ProfilerData
             LastName = GetText(Entry, "LastName")
             BirthYear = CInt(Val(GetText(Entry, "BirthYear")))
 
-            If IsDivider(Entry) Then
+            If Entry.Name.LocalName = "Divider" Then
                 FullName = GetText(Entry, "Caption")
+                DividerType = eDividerType.creditSubtitle
             Else
                 FullName = $"{FirstName} {MiddleName} {LastName}".Replace("  ", " ").Trim
             End If
         End Sub
-
-        Protected Shared Function IsDivider(Entry As XElement) As Boolean
-            Return Entry.Name.LocalName = "Divider"
-        End Function
 
         ''' <summary>
         ''' A missing attribute gives an empty string, never Nothing.
