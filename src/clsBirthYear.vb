@@ -15,7 +15,7 @@ Public Class clsBirthYear
 
         Dim Lines() As String = Client.DownloadString(clsSettings.ByListUrl).Split({vbCrLf, vbLf}, StringSplitOptions.None)
         For Each Line As String In Lines
-            Dim Fields() As String = Line.Split(CChar(vbTab))
+            Dim Fields() As String = Line.Split(ControlChars.Tab)
             Dim Key As String = Fields(0).Trim.ToLower
             If Fields.Count < 2 OrElse Result.ContainsKey(Key) Then Continue For
 
